@@ -49,8 +49,8 @@ Module Module1
 #Region "rasapi32.dll"
 
     Private Declare Auto Function RasEnumEntries Lib "rasapi32.dll" (
-          ByVal lpStrNull As String,
-          ByVal lpszPhonebook As String,
+          <MarshalAs(UnmanagedType.LPTStr)> ByVal lpStrNull As String,
+          <MarshalAs(UnmanagedType.LPTStr)> ByVal lpszPhonebook As String,
            ByVal lpRasEntryName As IntPtr,
           ByRef lpCb As Int32,
           ByRef lpCEntries As Int32) As Int32
@@ -70,7 +70,7 @@ Module Module1
 
     Private Declare Function InternetDial Lib "Wininet.dll" (
           ByVal hwndParent As IntPtr,
-          ByRef lpszConnectoid As String,
+          ByVal lpszConnectoid As String,
           ByVal dwFlags As Int32,
           ByRef lpdwConnection As Int32,
           ByVal dwReserved As Int32) As Int32
@@ -129,7 +129,7 @@ Module Module1
                 mtempentries(i) = DirectCast(Marshal.PtrToStructure(ptr, GetType(RASENTRYNAME95)), RASENTRYNAME95)
                 ' Entries sit back to back in the buffer, each mlsize bytes after the previous
                 ' one.
-                ptr = New IntPtr(CInt(ptr.ToInt32() + mlsize))
+                ptr = New IntPtr(ptr.ToInt64() + mlsize)
             Next i
 
         End If
