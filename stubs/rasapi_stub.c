@@ -14,9 +14,10 @@
 #define ERROR_BUFFER_TOO_SMALL 603
 #define ERROR_CANNOT_FIND_PHONEBOOK_ENTRY 623
 #define ERROR_INVALID_HANDLE 6
+#define ERROR_WRITE_FAULT 29
 #define MAX_NAME 256
 #define MAX_PATH 260
-#define MAX_OPEN 256
+#define MAX_ENTRIES 256
 
 typedef struct {
     int32_t dwSize;
@@ -58,13 +59,13 @@ static int read_entries(char names[][MAX_NAME + 1], int max)
     return count;
 }
 
-static char entries[MAX_OPEN][MAX_NAME + 1];
+static char entries[MAX_ENTRIES][MAX_NAME + 1];
 
 int32_t RasEnumEntries(const char *reserved, const char *book, void *buffer,
                        int32_t *cb, int32_t *count)
 {
     int32_t size = *(int32_t *)buffer;
-    int n = read_entries(entries, MAX_OPEN);
+    int n = read_entries(entries, MAX_ENTRIES);
     (void)reserved; (void)book;
     *count = n;
     if (*cb < n * size) {
@@ -83,8 +84,8 @@ int32_t RasEnumEntries(const char *reserved, const char *book, void *buffer,
 }
 
 /* The open connections: ids[i] is the id of the connection named names[i]. */
-static int32_t ids[MAX_OPEN];
-static char names[MAX_OPEN][MAX_NAME + 1];
+static int32_t ids[MAX_ENTRIES];
+static char names[MAX_ENTRIES][MAX_NAME + 1];
 
 static void state_path(char *path, size_t size)
 {
@@ -99,7 +100,7 @@ static int load_state(void)
     state_path(path, sizeof path);
     if (!(f = fopen(path, "r")))
         return 0;
-    while (n < MAX_OPEN && fgets(line, sizeof line, f)) {
+    while (n < MAX_ENTRIES && fgets(line, sizeof line, f)) {
         chomp(line);
         if (sscanf(line, "%d %n", &ids[n], &used) == 1) {
             snprintf(names[n], MAX_NAME + 1, "%s", line + used);
@@ -126,7 +127,7 @@ int32_t InternetDial(void *hwnd, const char *name, int32_t flags, int32_t *conne
                      int32_t reserved)
 {
     int known = 0, n, id, i;
-    int count = read_entries(entries, MAX_OPEN);
+    int count = read_entries(entries, MAX_ENTRIES);
     (void)hwnd; (void)flags; (void)reserved;
     for (i = 0; i < count; i++)
         known |= strcmp(entries[i], name) == 0;
@@ -145,12 +146,12 @@ int32_t InternetDial(void *hwnd, const char *name, int32_t flags, int32_t *conne
         if (i == n)
             break;
     }
-    if (n == MAX_OPEN)
+    if (n == MAX_ENTRIES)
         return ERROR_BUFFER_TOO_SMALL;
     ids[n] = id;
     snprintf(names[n], MAX_NAME + 1, "%s", name);
     if (!save_state(n + 1))
-        return ERROR_CANNOT_FIND_PHONEBOOK_ENTRY;
+        return ERROR_WRITE_FAULT;
     *connection = id;
     return 0;
 }
@@ -165,5 +166,5 @@ int32_t InternetHangUp(int32_t connection, int32_t reserved)
         return ERROR_INVALID_HANDLE;
     memmove(&ids[i], &ids[i + 1], (n - i - 1) * sizeof ids[0]);
     memmove(&names[i], &names[i + 1], (n - i - 1) * sizeof names[0]);
-    return save_state(n - 1) ? 0 : ERROR_INVALID_HANDLE;
+    return save_state(n - 1) ? 0 : ERROR_WRITE_FAULT;
 }
