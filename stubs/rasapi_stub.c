@@ -39,8 +39,11 @@ static void chomp(char *line)
         line[--n] = '\0';
 }
 
-/* Reads the entry names of the phonebook into names; returns how many there are. */
-static int read_entries(char names[][MAX_NAME + 1], int max)
+/* The phonebook's entry names, as read_entries left them. */
+static char entries[MAX_ENTRIES][MAX_NAME + 1];
+
+/* Reads the phonebook's entry names into entries; returns how many there are. */
+static int read_entries(void)
 {
     char line[1024];
     int count = 0;
@@ -52,20 +55,18 @@ static int read_entries(char names[][MAX_NAME + 1], int max)
         size_t n = strlen(line);
         if (n < 2 || line[0] != '[' || line[n - 1] != ']')
             continue;
-        if (count < max)
-            snprintf(names[count++], MAX_NAME + 1, "%.*s", (int)(n - 2), line + 1);
+        if (count < MAX_ENTRIES)
+            snprintf(entries[count++], MAX_NAME + 1, "%.*s", (int)(n - 2), line + 1);
     }
     fclose(f);
     return count;
 }
 
-static char entries[MAX_ENTRIES][MAX_NAME + 1];
-
 int32_t RasEnumEntries(const char *reserved, const char *book, void *buffer,
                        int32_t *cb, int32_t *count)
 {
     int32_t size = *(int32_t *)buffer;
-    int n = read_entries(entries, MAX_ENTRIES);
+    int n = read_entries();
     (void)reserved; (void)book;
     *count = n;
     if (*cb < n * size) {
@@ -127,7 +128,7 @@ int32_t InternetDial(void *hwnd, const char *name, int32_t flags, int32_t *conne
                      int32_t reserved)
 {
     int known = 0, n, id, i;
-    int count = read_entries(entries, MAX_ENTRIES);
+    int count = read_entries();
     (void)hwnd; (void)flags; (void)reserved;
     for (i = 0; i < count; i++)
         known |= strcmp(entries[i], name) == 0;
@@ -139,6 +140,8 @@ int32_t InternetDial(void *hwnd, const char *name, int32_t flags, int32_t *conne
             *connection = 0;
             return 0;
         }
+    if (n == MAX_ENTRIES)
+        return ERROR_BUFFER_TOO_SMALL;
     /* The next free id: the smallest positive one that no open connection holds. */
     for (id = 1;; id++) {
         for (i = 0; i < n && ids[i] != id; i++)
@@ -146,8 +149,6 @@ int32_t InternetDial(void *hwnd, const char *name, int32_t flags, int32_t *conne
         if (i == n)
             break;
     }
-    if (n == MAX_ENTRIES)
-        return ERROR_BUFFER_TOO_SMALL;
     ids[n] = id;
     snprintf(names[n], MAX_NAME + 1, "%s", name);
     if (!save_state(n + 1))
