@@ -283,8 +283,11 @@ Module Module1
                         ' and has to be passed back in. A non-numeric id throws and goes to the
                         ' catch.
                         mlConnection = CType(My.Application.CommandLineArgs(1), Int32)
-                        Desconectar()
-                        Console.WriteLine("1")
+                        If Desconectar() <> 0 Then
+                            Console.WriteLine("0,Error: No se ha podido realizar la desconexión")
+                        Else
+                            Console.WriteLine("1")
+                        End If
                     Catch ex As Exception
                         Console.WriteLine("0,Error: El id de la conexión no es correcto")
                     End Try

@@ -69,6 +69,7 @@ Public Class RasDosTests
     Public Sub DisconnectHangsUpTheIdThatConnectPrinted()
         Dim id = Run("/c", "Oficina").Split(","c)(1)
         Assert.Equal("1", Run("/d", id))
+        Assert.Equal("0,Error: No se ha podido realizar la desconexión", Run("/d", id))
         Assert.Matches("^1,[1-9][0-9]*$", Run("/c", "Oficina"))
         Assert.Equal("0,Error: El id de la conexión no es correcto", Run("/d", "abc"))
         Assert.Equal("0,Error: Falta el id de la conexión", Run("/d"))
