@@ -88,6 +88,15 @@ int32_t RasEnumEntries(const char *reserved, const char *book, void *buffer,
 static int32_t ids[MAX_ENTRIES];
 static char names[MAX_ENTRIES][MAX_NAME + 1];
 
+/* The position of id among the first n open connections, or n when none holds it. */
+static int find_id(int32_t id, int n)
+{
+    int i;
+    for (i = 0; i < n && ids[i] != id; i++)
+        ;
+    return i;
+}
+
 static void state_path(char *path, size_t size)
 {
     snprintf(path, size, "%s.active", phonebook());
@@ -143,12 +152,8 @@ int32_t InternetDial(void *hwnd, const char *name, int32_t flags, int32_t *conne
     if (n == MAX_ENTRIES)
         return ERROR_BUFFER_TOO_SMALL;
     /* The next free id: the smallest positive one that no open connection holds. */
-    for (id = 1;; id++) {
-        for (i = 0; i < n && ids[i] != id; i++)
-            ;
-        if (i == n)
-            break;
-    }
+    for (id = 1; find_id(id, n) < n; id++)
+        ;
     ids[n] = id;
     snprintf(names[n], MAX_NAME + 1, "%s", name);
     if (!save_state(n + 1))
@@ -159,10 +164,8 @@ int32_t InternetDial(void *hwnd, const char *name, int32_t flags, int32_t *conne
 
 int32_t InternetHangUp(int32_t connection, int32_t reserved)
 {
-    int n = load_state(), i;
+    int n = load_state(), i = find_id(connection, n);
     (void)reserved;
-    for (i = 0; i < n && ids[i] != connection; i++)
-        ;
     if (i == n)
         return ERROR_INVALID_HANDLE;
     memmove(&ids[i], &ids[i + 1], (n - i - 1) * sizeof ids[0]);
