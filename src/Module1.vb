@@ -95,25 +95,25 @@ Module Module1
         Dim mlsize As Int32 = Marshal.SizeOf(GetType(RASENTRYNAME95))
 
         Dim mlcb As Int32 = mlsize
-        Dim mlprtBuffer As IntPtr = Marshal.AllocHGlobal(mlsize)
+        Dim mlptrBuffer As IntPtr = Marshal.AllocHGlobal(mlsize)
 
 
         ' The first entry's dwSize tells RasEnumEntries which structure layout the caller is
         ' passing.
-        Marshal.WriteInt32(mlprtBuffer, mlsize)
+        Marshal.WriteInt32(mlptrBuffer, mlsize)
         ' The first call has room for one entry only. With more entries it returns
         ' ERROR_BUFFER_TOO_SMALL and sets mlcb to the byte count it needs.
-        Dim mlresult As Int32 = RasEnumEntries(Nothing, Nothing, mlprtBuffer, mlcb, mlentries)
+        Dim mlresult As Int32 = RasEnumEntries(Nothing, Nothing, mlptrBuffer, mlcb, mlentries)
 
         'If the caller's buffer is too small...
         If mlresult = ERROR_BUFFER_TOO_SMALL Then
             'Grow the buffer to the size the function asked for.
-            mlprtBuffer = Marshal.ReAllocHGlobal(mlprtBuffer, CType(mlcb, IntPtr))
+            mlptrBuffer = Marshal.ReAllocHGlobal(mlptrBuffer, CType(mlcb, IntPtr))
             ' dwSize is written again so the first entry still holds it after the reallocation.
-            Marshal.WriteInt32(mlprtBuffer, mlsize)
+            Marshal.WriteInt32(mlptrBuffer, mlsize)
 
             'Repeat the call with the new buffer size.
-            mlresult = RasEnumEntries(Nothing, Nothing, mlprtBuffer, mlcb, mlentries)
+            mlresult = RasEnumEntries(Nothing, Nothing, mlptrBuffer, mlcb, mlentries)
         End If
 
         ' move results to RASENTRYNAME array if successful.
@@ -123,7 +123,7 @@ Module Module1
             ReDim mtempentries(mlentries)
 
             ' Read all entries into the mtempentries array.
-            Dim ptr As IntPtr = mlprtBuffer
+            Dim ptr As IntPtr = mlptrBuffer
 
             For i As Int32 = 0 To mlentries - 1
                 mtempentries(i) = DirectCast(Marshal.PtrToStructure(ptr, GetType(RASENTRYNAME95)), RASENTRYNAME95)
@@ -135,7 +135,7 @@ Module Module1
         End If
 
         ' Clean up
-        Marshal.FreeHGlobal(mlprtBuffer)
+        Marshal.FreeHGlobal(mlptrBuffer)
         ' On failure or with no entries, mtempentries is Nothing and the caller gets Nothing.
         mincoming = mtempentries
 
