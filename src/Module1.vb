@@ -143,11 +143,9 @@ Module Module1
 
     Function Conectar(ByVal Entry As String) As Int32
 
-        Dim mlResult As Int32
         ' A return of zero means success, and InternetDial then stores the new connection id in
         ' mlConnection.
-        mlResult = InternetDial(Nothing, Entry, DialUpOptions.INTERNET_DIAL_UNATTENDED, mlConnection, 0)
-        Return mlResult
+        Return InternetDial(Nothing, Entry, DialUpOptions.INTERNET_DIAL_UNATTENDED, mlConnection, 0)
 
     End Function
 
@@ -252,7 +250,7 @@ Module Module1
                 Console.WriteLine(ListarConexiones)
             ElseIf My.Application.CommandLineArgs(0) = "/c" Then
                 If My.Application.CommandLineArgs.Count = 2 Then
-                    Dim strconex As String = My.Application.CommandLineArgs(1).ToString
+                    Dim strconex As String = My.Application.CommandLineArgs(1)
                     ' The name is checked against the phonebook before any dialing.
                     Dim possconex As Int32 = existe(strconex)
                     If possconex <> -1 Then
