@@ -1,6 +1,3 @@
-Imports System.Diagnostics
-Imports System.Text
-
 Public Class RasDosTests
     Implements IDisposable
 
